@@ -1,3 +1,4 @@
+Namespace Utility
 ''' <summary>
 ''' Exception is used to give information to user that needs no attention of developer.
 ''' </summary>
@@ -52,3 +53,4 @@ Public Class CancelException
         MyBase.New(message, innerException)
     End Sub
 End Class
+End Namespace

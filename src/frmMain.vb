@@ -101,7 +101,7 @@ Public Class frmMain
             If mSOSHOME2013 Is Nothing Then
                 Dim inst As Instance
 
-                For Each inst In Instance.AvailableInstances
+                For Each inst In Utility.Instance.AvailableInstances
                     If Not inst.Name.CiEq(INSTANCE_NAME) Then Continue For
                     ' Catalogs are listed as sa. If listing fails, that failure only goes to
                     ' debug output.

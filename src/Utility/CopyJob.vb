@@ -262,7 +262,7 @@ Public Class CopyJobs
 End Class
 Public Class CopyJob
     Implements ICopyable, IBreakable
-    Public Event AfterCopy(ByVal src As ICopyable, ByVal dst As FileSystemObject) Implements ICopyable.AfterCopy
+    Public Event AfterCopy(ByVal src As FileSystemObject, ByVal dst As FileSystemObject) Implements ICopyable.AfterCopy
 
     Public Sub New()
     End Sub
@@ -292,7 +292,7 @@ Public Class CopyJob
             msrcPattern = value
         End Set
     End Property
-    Public Function Exists(Optional ByVal refresh As Boolean = False) As Boolean
+    Public Function Exists(Optional ByVal refresh As Boolean = False) As Boolean Implements ICopyable.Exists
         Return Me.Source.Exists(refresh)
     End Function
     Private cpjobs As CopyJobs

@@ -111,7 +111,7 @@ Public MustInherit Class DBCommand
 		End Get
 	End Property
 
-	Public Overridable ReadOnly Property IsValid() As Boolean
+	Public Overridable ReadOnly Property IsValid() As Boolean Implements IBreakable.IsValid
 		Get
 			Return BrokenRules.Count = 0
 		End Get

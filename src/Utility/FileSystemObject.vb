@@ -385,7 +385,7 @@ Public MustInherit Class FileSystemObject
             End If
         End Set
     End Property
-    Function Exists(Optional ByVal refresh As Boolean = False) As Boolean
+    Function Exists(Optional ByVal refresh As Boolean = False) As Boolean Implements ICopyable.Exists
         If refresh Then mfsi.Refresh()
         Return mfsi.Exists
     End Function

@@ -236,7 +236,7 @@ Public Class FileSystemObjects
     ''' <summary>
     ''' An empty collection reports True.
     ''' </summary>
-    Function Exists(Optional ByVal refresh As Boolean = False) As Boolean
+    Function Exists(Optional ByVal refresh As Boolean = False) As Boolean Implements ICopyable.Exists
         For Each obj As FileSystemObject In Me
             If obj.Exists(refresh) = False Then Return False
         Next
