@@ -821,9 +821,9 @@ Public Class Catalog
         Dim intCount As Integer = 0
         Dim intProgress As Integer = 0
         ' Splits the script into batches on lines that hold only GO (any case), optionally padded
-        ' with spaces or tabs and ended by CRLF. A GO on the last line with no trailing CRLF does
-        ' not split and stays inside the last batch.
-        Dim statements() As String = System.Text.RegularExpressions.Regex.Split(sql, "^[ |\t]*[gG][oO][ |\t]*\r\n", System.Text.RegularExpressions.RegexOptions.Multiline)
+        ' with spaces or tabs and ended by CRLF, or by LF as AppendLine writes it on Mono. A GO on
+        ' the last line with no line break does not split and stays inside the last batch.
+        Dim statements() As String = System.Text.RegularExpressions.Regex.Split(sql, "^[ |\t]*[gG][oO][ |\t]*\r?\n", System.Text.RegularExpressions.RegexOptions.Multiline)
         If statements.Length > 0 Then
             Try
                 OpenConnection()
