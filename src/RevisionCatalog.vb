@@ -112,9 +112,11 @@ Public Class RevisionCatalog
                 Dim mdf = folder.NewFile(ncat.Name & ".mdf")
                 Dim ldf = folder.NewFile(ncat.Name & "_log.ldf")
 
-                ' The trailing wildcard covers both files, for example "mmupdate0*".
+                ' The trailing wildcard covers both files, for example "mmupdate0*". Full control
+                ' goes to the instance's service account alone, for example
+                ' NT SERVICE\MSSQL$SOSHOME80.
                 Dim path As String = mdf.Parent.NewFile(mdf.NameWithoutExtension).FullName & "*"
-                path = String.Format("cacls ""{0}"" /e /g everyone:f", path)
+                path = String.Format("cacls ""{0}"" /e /g ""NT SERVICE\{1}"":f", path, i.ServiceName)
                 Try
                     master.xp_cmdshell(path, "processed file")
                 Catch cmdEx As SqlException

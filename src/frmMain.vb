@@ -103,13 +103,14 @@ Public Class frmMain
 
                 For Each inst In Utility.Instance.AvailableInstances
                     If Not inst.Name.CiEq(INSTANCE_NAME) Then Continue For
-                    ' Catalogs are listed as sa. If listing fails, that failure only goes to
-                    ' debug output.
+                    ' Catalogs are listed as sa. If listing fails, that failure goes to debug
+                    ' output and is thrown on to the caller.
                     inst.UserTypeForExecution = UserType.sa
                     Try
                         cats = inst.SOSCatalogs()
                     Catch ex As Exception
                         Debug.Print("Could not get catalogs for instance: " & inst.FriendlyName & ": " & ex.Message)
+                        Throw
                     End Try
                     If Not cats Is Nothing Then
                         For Each cat As Catalog In cats

@@ -52,16 +52,26 @@ Public Class JobTests
         Assert.Equal(1, RevisionCatalogs.All(True).Count)
     End Sub
 
+    Private Function Shell(ByVal command As String) As String
+        Dim psi As New ProcessStartInfo("/bin/sh", "-c '" & command & "'") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using p As Process = Process.Start(psi)
+            Return p.StandardOutput.ReadToEnd.Trim
+        End Using
+    End Function
+
     <Fact>
     Public Sub FilesLeftOnDiskAreAttachedAgain()
         RunWindow()
         RevisionCatalogs.GetHighestRevisionCatalog().Detach()
         Assert.Equal(0, RevisionCatalogs.All(True).Count)
+        Shell("chmod 000 " & mserver.Data & "/MMUPDATE0*")
         Dim out As String = RunWindow()
         Assert.Contains("Added MMUpdate catalog to database: MMUPDATE0", out)
         Dim cat As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog()
         Assert.True(cat.IsAttached)
         Assert.NotNull(cat.Tables(RevisionCatalog.CONTENTS_TABLE_NAME))
+        ' cacls gave the files to the service's account, the stand-in's user, and to no one else.
+        Assert.Equal("600" & vbLf & "600", Shell("stat -c %a " & mserver.Data & "/MMUPDATE0*"))
     End Sub
 
     <Fact>

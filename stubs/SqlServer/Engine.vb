@@ -410,11 +410,12 @@ Partial Public Class Engine
     End Sub
 
     ''' <summary>
-    ''' xp_cmdshell: runs the command through /bin/sh -c with this process's environment. One row
-    ''' per line of output (standard output, then standard error; an empty line is NULL), then NULL.
+    ''' xp_cmdshell: runs the command through /bin/sh -c with this process's environment; $ stays
+    ''' literal, as cmd keeps it in MSSQL$NAME. One row per line of output (standard output, then
+    ''' standard error; an empty line is NULL), then NULL.
     ''' </summary>
     Private Function CommandShell(command As String) As ResultSet
-        Dim psi As New Diagnostics.ProcessStartInfo("/bin/sh", "-c '" & command.Replace("'", "'\''") & "'")
+        Dim psi As New Diagnostics.ProcessStartInfo("/bin/sh", "-c '" & command.Replace("$", "\$").Replace("'", "'\''") & "'")
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
         psi.RedirectStandardError = True
