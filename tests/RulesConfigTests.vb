@@ -9,6 +9,7 @@ Public Class RulesConfigTests
         Assert.Equal("  spaced value  ", cfg.Query("TOP"))
         Assert.Equal(" x", cfg.Query("name"))
         Assert.Equal("", cfg.Query("missing"))
+        Assert.Equal("", cfg.Query("/nope/port"))
         Assert.Equal("", cfg.Query("Port"))
         Assert.Equal("1433", cfg.Query("/servers/alpha/port/"))
     End Sub

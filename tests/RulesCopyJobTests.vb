@@ -40,4 +40,21 @@ Public Class RulesCopyJobTests
         Assert.Equal("abc", New Utility.File(Tmp.NewSubFolder("other").NewFile("renamed.txt")).Contents)
         Assert.Equal(10L, jobs.BytesCopied)
     End Sub
+
+    <Fact>
+    Public Sub RunCopiesIntoTheDestinationGivenAtConstruction()
+        Dim dst As Folder = Tmp.NewSubFolder("dst")
+        Dim jobs As New CopyJobs(dst)
+        jobs.Add(Touch(Tmp, "a.txt", "abc"))
+        jobs.Run()
+        Assert.Equal("abc", New Utility.File(dst.NewFile("a.txt")).Contents)
+    End Sub
+
+    <Fact>
+    Public Sub AJobOutsideACollectionRunsWithItsOwnOverwrite()
+        Dim job As New CopyJob(Touch(Tmp, "a.txt", "new"), Touch(Tmp, "b.txt", "old")) With {.Overwrite = True, .TestSize = False}
+        Assert.True(job.IsValid)
+        job.Run()
+        Assert.Equal("new", New Utility.File(Tmp.NewFile("b.txt")).Contents)
+    End Sub
 End Class

@@ -135,4 +135,52 @@ Public Class RulesFileTests
         Assert.Equal({"a.TXT", "b.txt", "sub.txt"}, dst.FileSystemObjects.Cast(Of FileSystemObject).Select(Function(x) x.Name).OrderBy(Function(n) n, StringComparer.Ordinal))
         Assert.Equal({"a.TXT>a.TXT", "b.txt>b.txt", "d.txt>d.txt"}, copied.OrderBy(Function(n) n, StringComparer.Ordinal))
     End Sub
+
+    <Fact>
+    Public Sub RootSetterRebasesAFileAsAFile()
+        Dim f As Utility.File = Tmp.NewSubFolder("a").NewFile("b.txt")
+        Dim other As Folder = Tmp.NewSubFolder("other")
+        f.Root = other
+        Assert.Equal("b.txt", f.Name)
+        Assert.True(f.Parent.Equals(other.NewSubFolder(Tmp.FullNameWithoutRoot, "a")))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteTakesAPathListedTwice()
+        Dim a As Utility.File = Touch(Tmp, "a.txt", "a")
+        Dim fsos As New FileSystemObjects(a, a, Touch(Tmp, "b.txt", "b"))
+        fsos.Delete()
+        Assert.Equal(0, fsos.Count)
+        Assert.Equal(0, Tmp.FileSystemObjects.Count)
+    End Sub
+
+    <Fact>
+    Public Sub RecursiveContainsFindsANameInTwoSubfolders()
+        Touch(Tmp.NewSubFolder("x"), "same.txt", "1") : Touch(Tmp.NewSubFolder("y"), "same.txt", "2")
+        Assert.True(Tmp.Contains("same.txt", True))
+        Assert.False(Tmp.Contains("same.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AppendLineKeepsTheBytesAlreadyHeld()
+        Dim f As Utility.File = Tmp.NewFile("u.txt")
+        Dim held As Byte() = Text.Encoding.UTF8.GetBytes("caf" & ChrW(&HE9) & vbCrLf)
+        f.BinaryContents = held
+        f.AppendLine("next")
+        Assert.Equal(held.Concat(Text.Encoding.ASCII.GetBytes("next" & vbCrLf)), f.BinaryContents)
+    End Sub
+
+    <Fact>
+    Public Sub DecryptFileWritesThePlainTextAndClosesBothFilesAlsoOnAWrongKey()
+        Dim plain As Utility.File = Tmp.NewFile("plain.txt"), enc As Utility.File = Tmp.NewFile("enc.bin"), out As Utility.File = Tmp.NewFile("out.txt")
+        plain.Contents = "secret contents"
+        plain.EncryptToFile(enc, "8charKey")
+        Utility.File.DecryptFile(enc, out, "8charKey")
+        Assert.Equal("secret contents", IO.File.ReadAllText(out.FullName))
+        Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Sub() Utility.File.DecryptFile(enc, out, "wrongKey"))
+        For Each f As Utility.File In {enc, out}
+            Using New IO.FileStream(f.FullName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+            End Using
+        Next
+    End Sub
 End Class

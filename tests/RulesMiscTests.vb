@@ -52,3 +52,19 @@ Public Class RulesParameterLineTests
         Next
     End Sub
 End Class
+
+' App and File.CurrentExecutable name the running program's file, here the test runner's.
+Public Class RulesAppTests
+    <Fact>
+    Public Sub TheRunningExecutableIsFoundFromAnotherWorkingFolder()
+        Dim cwd As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = IO.Path.GetTempPath
+        Try
+            Assert.Equal(Application.ExecutablePath, Utility.File.CurrentExecutable.FullName)
+            Assert.True(App.Path.Exists)
+            Assert.True(App.Folder.Equals(New Folder(IO.Path.GetDirectoryName(Application.ExecutablePath))))
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
+    End Sub
+End Class

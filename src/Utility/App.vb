@@ -3,8 +3,8 @@ Namespace Utility
 
         Public Shared ReadOnly Property Path() As ExecutableFile
             Get
-                ' Only the file name of the running executable is kept, for example app.exe.
-                Return New ExecutableFile(IO.Path.GetFileName(Application.ExecutablePath()))
+                ' The full path of the running executable, for example C:\Program Files\app\app.exe.
+                Return New ExecutableFile(Application.ExecutablePath())
             End Get
         End Property
 

@@ -313,6 +313,8 @@ Public Class Config
 				strPath1 &= "/" & astrPath(intIndex)
 			Next
 			cfg = QuerySubConf(strPath1)
+			' A missing parent reads like a missing key.
+			If cfg Is Nothing Then Return ""
 		Else
 			cfg = Me
 		End If

@@ -9,7 +9,7 @@ Public Class CopyJobs
         mtestSize = False
     End Sub
     Public Sub New(dest As ICopyable)
-        mdest = Nothing
+        mdest = dest
         mtestSize = False
     End Sub
 
@@ -320,7 +320,7 @@ Public Class CopyJob
     Private moverwrite As Integer = -1
     Public Property Overwrite As Boolean
         Get
-            Return IIf(moverwrite = -1, _
+            Return If(moverwrite = -1, _
                        Me.CopyJobs.Overwrite, _
                        moverwrite = 1)
         End Get

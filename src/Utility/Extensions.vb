@@ -51,9 +51,9 @@ Namespace Utility
     Public Module ArrayListExtensions
         <Extension()>
         Public Function Add(al As ArrayList, e As Object, addOnlyIfUnique As Boolean) As Integer
-            ' Equality uses Contains, that is Equals. A duplicate returns 0, the same value a
-            ' first insert at index 0 returns.
-            If (al.Contains(e)) Then Return 0
+            ' Equality uses Contains, that is Equals. With addOnlyIfUnique, a duplicate returns 0, the
+            ' same value a first insert at index 0 returns.
+            If addOnlyIfUnique AndAlso (al.Contains(e)) Then Return 0
             Return al.Add(e)
         End Function
 

@@ -19,7 +19,7 @@ Namespace Utility
 
         Public Shared ReadOnly Property CurrentExecutable() As ExecutableFile
             Get
-                Return New ExecutableFile(Path.GetFileName(Application.ExecutablePath))
+                Return New ExecutableFile(Application.ExecutablePath)
             End Get
         End Property
 
@@ -140,11 +140,13 @@ Namespace Utility
             FreeContent()
         End Sub
 
+        ''' <summary>
+        ''' The bytes already held stay as they are; only the new line goes through ASCII.
+        ''' </summary>
         Public Overridable Sub AppendLine(ByVal line As String)
-            Dim s As String = Me.Contents
-            If s Is Nothing Then s = ""
-            s &= line & vbNewLine
-            Me.Contents = s
+            Dim b As Byte() = Me.BinaryContents
+            If b Is Nothing Then b = New Byte() {}
+            Me.BinaryContents = b.Concat(System.Text.Encoding.ASCII.GetBytes(line & vbNewLine)).ToArray
         End Sub
 
         Public ReadOnly Property Lines() As ArrayList
@@ -172,15 +174,18 @@ Namespace Utility
             DES.Key = Text.ASCIIEncoding.ASCII.GetBytes(pwd)
             DES.IV = Text.ASCIIEncoding.ASCII.GetBytes(pwd)
             'Create a file stream to read the encrypted file back.
-            Dim fsread As New FileStream(inFile.FullName, FileMode.Open, FileAccess.Read)
-            'Create the streams used for decryption.
-            Dim encStream As New CryptoStream(fsread, DES.CreateDecryptor, CryptoStreamMode.Read)
-            'Put the encStream in a StreamWriter to decode to a file
-            Dim fsDecrypted As New StreamWriter(outFile.FullName)
+            Using fsread As New FileStream(inFile.FullName, FileMode.Open, FileAccess.Read)
+                'Create the streams used for decryption.
+                Using encStream As New CryptoStream(fsread, DES.CreateDecryptor, CryptoStreamMode.Read)
+                    'Put the encStream in a StreamWriter to decode to a file
+                    Using fsDecrypted As New StreamWriter(outFile.FullName)
 
-            fsDecrypted.Write(New StreamReader(encStream).ReadToEnd)
-            fsDecrypted.Flush()
-            fsDecrypted.Close()
+                        fsDecrypted.Write(New StreamReader(encStream).ReadToEnd)
+                        fsDecrypted.Flush()
+                        fsDecrypted.Close()
+                    End Using
+                End Using
+            End Using
         End Sub
 
         ''' <summary>
@@ -227,13 +232,15 @@ Namespace Utility
 
         Private Sub CryptToFile(ByVal file As File, ByVal key As String, ByVal encrypt As Boolean)
             Dim des As New DESCryptoServiceProvider
-            Dim fs As New FileStream(file.FullName, FileMode.Create, FileAccess.Write)
+            Dim fs As FileStream
             Dim cs As CryptoStream
 
             With des
                 .Key = System.Text.ASCIIEncoding.ASCII.GetBytes(key)
                 .IV = System.Text.ASCIIEncoding.ASCII.GetBytes(key)
                 Dim Transformer As ICryptoTransform = If(encrypt, .CreateEncryptor, .CreateDecryptor)
+                ' The file is opened only once the key is taken, so a bad key leaves it untouched.
+                fs = New FileStream(file.FullName, FileMode.Create, FileAccess.Write)
                 cs = New CryptoStream(fs, Transformer, CryptoStreamMode.Write)
             End With
             Try

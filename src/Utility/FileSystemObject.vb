@@ -139,7 +139,7 @@ Public MustInherit Class FileSystemObject
             Return CType(ToFileSystemObjects.Item(0), Folder)
         End Get
         Set(ByVal value As Folder)
-            FullName = value.NewSubFolder(Me.FullNameWithoutRoot).FullName
+            FullName = If(IsFolder, value.NewSubFolder(Me.FullNameWithoutRoot).FullName, value.NewFile(Me.FullNameWithoutRoot).FullName)
         End Set
     End Property
     ''' <summary>

@@ -193,7 +193,7 @@ Public Class FileSystemObjects
         For i As Integer = Count - 1 To 0 Step -1
             fso = Item(i)
             fso.Delete()
-            Remove(fso)
+            List.RemoveAt(i)
         Next
     End Sub
     ''' <summary>

@@ -53,7 +53,7 @@ Namespace Utility
                     Me.ToDirectoryInfo.Delete(recursive)
                     Return
                 Catch exIO As IOException
-                    If exIO.Message <> "The directory is not empty." Then Throw exIO
+                    If exIO.Message <> "The directory is not empty." OrElse attempts = 2 Then Throw exIO
                 End Try
                 Debug.WriteLine( _
                     "Folder delete failed on attempt " & attempts & _
@@ -73,7 +73,7 @@ Namespace Utility
         Public Overloads Function Contains(ByVal file As String, ByVal recursive As Boolean) As Boolean
             Dim so As SearchOption = _
                 CInt(IIf(recursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly))
-            Return Me.ToDirectoryInfo.GetFiles(file, so).Length = 1
+            Return Me.ToDirectoryInfo.GetFiles(file, so).Length > 0
         End Function
 
 #End Region
@@ -119,7 +119,7 @@ Namespace Utility
                 If fso.IsFile Then
                     fso.ToFile.CopyTo(dst, overwrite, testLength)
                 ElseIf fso.IsFolder Then
-                    If Not overwrite AndAlso Not fso.Exists(False) Then
+                    If Not overwrite AndAlso dst.ToFolder.NewSubFolder(fso.Name).Exists(False) Then
                         Throw New IO.IOException( _
                             "Won't overwrite. Folder already exists: " & dst.FullName)
                     Else

@@ -38,7 +38,7 @@ Public Class ParameterLine
 	''' <param name="opt">The name of the option you are checking.</param>
 	''' <returns>True if the option was found.</returns>
 	''' <remarks></remarks>
-	Public Function DoesOptionExist(ByVal opt As String) As String
+	Public Function DoesOptionExist(ByVal opt As String) As Boolean
 		If Not opt.StartsWith("-") Then opt = "-" & opt		'Ensure that the option starts with - 
 		' Exact, case-sensitive match against every argument, the program path included.
 		Return Array.IndexOf(System.Environment.GetCommandLineArgs(), opt) <> -1
