@@ -29,8 +29,7 @@ Public Class RulesSqlTextTests
     Public Sub TableWithoutKeysHasNoKeySectionAndDefaultsAreNamedAfterTableAndColumn()
         Dim tbl As New Table("Log")
         Dim col As Column = tbl.Columns.Add("State", "int", False, "0")
-        Assert.StartsWith("[State] [int] constraint ", col.ToString)
-        Assert.Contains("[DF_Log_State] default 0", col.ToString)
+        Assert.Equal("[State] [int] constraint [DF_Log_State] default 0", col.ToString)
         Assert.Equal("create table [Log](" & NL & T & col.ToString & "," & NL & ") on [primary]", tbl.CREATE_TABLE)
     End Sub
 

@@ -52,4 +52,35 @@ Public Class ServerRuleTests
         Assert.Equal(2008, inst.EditionYear)
         Assert.Equal(New ByteSize("10 GB").Bytes, inst.MDFSizeLimit)
     End Sub
+
+    <Fact>
+    Public Sub CatalogReadsItsCompatibilityLevel()
+        Assert.Equal(CompatibilityLevel.Sql2008, mserver.SA.GetCatalog("SOSHOME2013").CompatibilityLevel)
+    End Sub
+
+    <Fact>
+    Public Sub TablesAddWithoutCreateSendsNoCreateTable()
+        Dim cat As Catalog = mserver.SA.GetCatalog("SOSHOME2013")
+        cat.Tables.Add(New Table("memory_only", cat))
+        Assert.NotNull(cat.Tables("memory_only"))
+        Assert.Null(mserver.SA.GetCatalog("SOSHOME2013").Tables("memory_only"))
+    End Sub
+
+    ''' <summary>
+    ''' Client sockets of this machine connected to the stand-in's TDS port (14380, hex 382C).
+    ''' </summary>
+    Private Shared Function ConnectionsToTheServer() As Integer
+        Return IO.File.ReadAllLines("/proc/net/tcp").Select(Function(l) l.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)).
+            Count(Function(f) f(2).EndsWith(":382C") AndAlso f(3) = "01")
+    End Function
+
+    <Fact>
+    Public Sub ListingCatalogsLeavesNoConnectionOpen()
+        Dim inst As Instance = mserver.SA
+        Dim before As Integer = ConnectionsToTheServer()
+        For i As Integer = 1 To 3
+            Assert.Contains("SOSHOME2013", inst.Catalogs.Cast(Of Catalog).Select(Function(c) c.Name))
+        Next
+        Assert.Equal(before, ConnectionsToTheServer())
+    End Sub
 End Class

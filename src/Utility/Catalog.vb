@@ -152,7 +152,7 @@ Public Class Catalog
     ''' </summary>
     Public Property CompatibilityLevel() As CompatibilityLevel
         Get
-            Return ExecuteScaler("select compatibility_level from sys.databases wherE name = @cat", New SqlClient.SqlParameter("@cat", QuoteName))
+            Return ExecuteScaler("select compatibility_level from sys.databases wherE name = @cat", New SqlClient.SqlParameter("@cat", Name))
         End Get
         Set(ByVal value As CompatibilityLevel)
             Try
@@ -800,8 +800,8 @@ Public Class Catalog
             ' Either way, parameters added by one call never carry over to the next call on the
             ' shared command.
             SQLCommand.Parameters.Clear() 'Empty out intrinsic parameters (quotename, server, instance)
+            CloseConnection()
         End Try
-        CloseConnection()
         Return objResult
     End Function
 
@@ -1113,6 +1113,7 @@ Public Class Catalog
             End If
             Try
                 Dim intYear As Integer = Year
+                If intYear = -1 Then Throw New FormatException(mname)
             Catch ex As Exception
                 strError &= "Catalog name must end in a year (YYYY)" & vbCrLf
             End Try
@@ -1460,7 +1461,7 @@ Public Class Catalog
     ''' <param name="fromCat"></param>
     ''' <remarks></remarks>
     Public Sub AddSOSUser(ByVal fromCat As Catalog)
-        SOSUser = fromCat.SOSUser
+        SOSUser = New SosSqlUser(Me, fromCat.SOSUser.Name)
         SOSUser.Catalog = Me
         SOSUser.Recreate(fromCat.SOSLogin, fromCat.SOSSchema) 'this automatically sets the catalog
     End Sub

@@ -147,7 +147,7 @@ Namespace Utility
                 ' NullReferenceException.
                 defaultConstraint = ("DF_" & Me.Table.Name & "_" & Name).QuoteName
                 ' Default_ is inserted as raw SQL, so a string default must carry its own quotes.
-                returnVal &= " constraint " & " (" & defaultConstraint & " default " & Default_ & ")"
+                returnVal &= " constraint " & defaultConstraint & " default " & Default_
             End If
             Return returnVal
         End Function

@@ -90,6 +90,7 @@ Public Class Instance
             RegKey = RegKey.OpenSubKey(strKeyPath)
             If Not RegKey Is Nothing Then
                 Instances = RegKey.GetValue("Installedinstances")
+                RegKey.Close()
             End If
             If Not Instances Is Nothing Then
                 Dim strInstance As String
@@ -383,11 +384,14 @@ Public Class Instance
             Dim cs As New Catalogs(Me)
             ' This is not cached. Every access runs a query against master and builds a new
             ' collection.
-            Dim dr As SqlDataReader = Me.Master.ExecuteReader("select distinct [name] from sysdatabases")
+            ' Master builds a new catalog on each access, so the reader is closed on the one it came
+            ' from.
+            Dim master As Catalog = Me.Master
+            Dim dr As SqlDataReader = master.ExecuteReader("select distinct [name] from sysdatabases")
             While dr.Read
                 cs.Add(New Catalog(CType(dr("name"), String), Me))
             End While
-            Master.CloseReader()
+            master.CloseReader()
             Return cs
         End Get
     End Property

@@ -8,7 +8,7 @@ Namespace Utility
         End Sub
 
         Public Sub Enable()
-            minst.Master.ExecuteNonQuery("alter login " & Name & " enable", True)
+            minst.Master.ExecuteNonQuery("alter login " & Name.QuoteName & " enable", True)
         End Sub
 
         ''' <summary>
@@ -30,7 +30,7 @@ Namespace Utility
         ''' password policy.
         ''' </summary>
         Public Sub Create(pwd As String)
-            Dim l As String = "create login " & Name & " with password='" & Replace(pwd, "'", "''") & "', default_database=[" & _
+            Dim l As String = "create login " & Name.QuoteName & " with password='" & Replace(pwd, "'", "''") & "', default_database=[" & _
             mdefaultCat.Name & "], default_language=[us_english], check_expiration=off, check_policy=on"
             minst.Master.ExecuteNonQuery(l, True)
         End Sub

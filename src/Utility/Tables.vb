@@ -10,11 +10,11 @@ Namespace Utility
         End Function
 
         ''' <summary>
-        ''' The CREATE TABLE script runs before the table joins the list, so a failing script leaves
-        ''' the collection unchanged.
+        ''' With create, the CREATE TABLE script runs before the table joins the list, so a failing
+        ''' script leaves the collection unchanged.
         ''' </summary>
         Public Overloads Function Add(tbl As Table, create As Boolean) As Table
-            Catalog.ExecuteNonQuery(tbl.CREATE_TABLE, True)
+            If create Then Catalog.ExecuteNonQuery(tbl.CREATE_TABLE, True)
             List.Add(tbl)
             Return tbl
         End Function
