@@ -51,9 +51,7 @@ Public Class frmMain
             Wait = True
             Dim out = ""
             Dim cat = SOSHOME2013
-            Dim lst As Utility.LogEntries
             Dim rcat As RevisionCatalog
-            lst = New LogEntries
             If Not cat Is Nothing Then
                 AppendLine("Seaching for MMUpdate catalog...")
                 Dim cats = RevisionCatalogs.All(True)

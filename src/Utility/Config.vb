@@ -358,7 +358,6 @@ Public Class Config
     Public Function QueryList(ByVal strPath As String) As ArrayList
         ' The path needs a parent segment before the list key.
         Dim strPath1 As String = ""
-        Dim cfg As Config = Me
         Dim astrPath() As String, intIndex As Integer
 
         strPath = FixPath(strPath)

@@ -399,7 +399,6 @@ Namespace Utility
             Set(ByVal value As String)
                 ' To set: rebuild the full name from the name without
                 ' extension and the new extension.
-                Dim extlen As Integer = Me.Extension.Length
                 Me.FullName = Me.Parent.NewFile( _
                     Me.NameWithoutExtension).FullName
                 Me.FullName &= "." & value

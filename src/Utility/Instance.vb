@@ -8,7 +8,6 @@ Public Class Instance
 
     Private mstrName As String
     Private mstrServer As String
-    Private intServiceNumber As Integer = 0
     ''' <summary>
     ''' Nothing means SAPassword falls back to the encrypted "sapwd" value in the instance config.
     ''' </summary>

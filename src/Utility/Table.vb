@@ -10,7 +10,6 @@ Namespace Utility
             mCatalog = cat
         End Sub
 
-        Private _columns As Column
         Private mName As String
         Public Property Name As String
             Get
@@ -52,7 +51,6 @@ Namespace Utility
             Get
                 Dim returnVal As String = "create table " & Name.QuoteName & "(" & vbCrLf
                 Dim colStr As String
-                Dim piarray As Boolean = False
                 ' A new filtered list that keeps the column order of Columns, which fixes the
                 ' order of the key columns.
                 Dim PrimaryKeys As Columns = Me.Columns.PrimaryKeys
