@@ -155,12 +155,12 @@ Public Class Drive
     End Property
     Public ReadOnly Property TotalFreeSpaceMB() As Integer
         Get
-            Return mDriveInfo.TotalFreeSpace / (1024 * 1024)
+            Return mDriveInfo.TotalFreeSpace / MB
         End Get
     End Property
     Public ReadOnly Property TotalFreeSpaceGB() As Integer
         Get
-            Return mDriveInfo.TotalFreeSpace / (1024 * 1024 * 1024)
+            Return mDriveInfo.TotalFreeSpace / GB
         End Get
     End Property
     Public ReadOnly Property TotalSize() As Long
@@ -170,7 +170,7 @@ Public Class Drive
     End Property
     Public ReadOnly Property TotalSizeGB() As Integer
         Get
-            Return mDriveInfo.TotalSize / (1024 * 1024 * 1024)
+            Return mDriveInfo.TotalSize / GB
         End Get
     End Property
 

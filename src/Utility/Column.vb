@@ -136,7 +136,7 @@ Namespace Utility
             returnVal &= " " & Type.QuoteName
             If (Size IsNot Nothing) Then
                 ' A size of 50 gives (50), and a size of 0 gives (max).
-                returnVal &= ("(" & IIf(Size = 0, "max", Size) & ")")
+                returnVal &= ("(" & IIf(Size = MAX, "max", Size) & ")")
             End If
             If (NotNull) Then
                 returnVal &= " not null"

@@ -72,7 +72,7 @@ Namespace Utility
 
         Public Overloads Function Contains(ByVal file As String, ByVal recursive As Boolean) As Boolean
             Dim so As SearchOption = _
-                CInt(IIf(recursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly))
+                If(recursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly)
             Return Me.ToDirectoryInfo.GetFiles(file, so).Length > 0
         End Function
 
@@ -152,7 +152,7 @@ Namespace Utility
             Dim fsos As New FileSystemObjects()
             If typ Is GetType(Folder) Then typ = GetType(DirectoryInfo)
             If typ Is GetType(File) Then typ = GetType(FileInfo)
-            Dim so As SearchOption = CType(If(recursive, 1, 0), SearchOption)
+            Dim so As SearchOption = If(recursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly)
             Dim a As FileSystemInfo() = Me.ToDirectoryInfo.GetFileSystemInfos(pattern, so)
 
             For i As Integer = 0 To a.Length - 1

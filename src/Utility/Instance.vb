@@ -511,7 +511,7 @@ Public Class Instance
             si = System.ServiceProcess.ServiceController.GetServices
             For i2 As Integer = 0 To si.Length - 1
                 ' Service names are matched case-insensitively.
-                If si(i2).ServiceName.ToString.ToLower = strServiceName Then
+                If si(i2).ServiceName.ToLower = strServiceName Then
                     Return si(i2)
                 End If
             Next
