@@ -32,13 +32,13 @@ Public Class ByteSize
 		' "1.5 gb" sets Gigabytes to 1.5, which is 1.5 * 1024^3 = 1,610,612,736 bytes. The unit is
 		' the second whitespace token, so "1.5gb" has none and fails conversion. "b" is not a
 		' unit; plain bytes are written without one. Numbers parse with the current culture.
-		Dim expr1() As String, strUnit As String = "", strNumber As String
+		Dim astrTokens() As String, strUnit As String = "", strNumber As String
 
 		expr = expr.ToLower.Trim
-		expr1 = expr.Split()
+		astrTokens = expr.Split()
 
-		strNumber = expr1(0)
-		If expr1.Length > 1 Then strUnit = expr1(1)
+		strNumber = astrTokens(0)
+		If astrTokens.Length > 1 Then strUnit = astrTokens(1)
 
 		Select Case strUnit
 			Case ""

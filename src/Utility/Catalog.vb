@@ -493,8 +493,8 @@ Public Class Catalog
     Public Shared Function GetMainCatalog() As Catalog
         If mmainCatalog Is Nothing Then
 
-            Dim mConf As Config = Singleton.GetInstance.Config
-            For Each instConf As Config In mConf.QuerySubConfs("/Instances/")
+            Dim mainConf As Config = Singleton.GetInstance.Config
+            For Each instConf As Config In mainConf.QuerySubConfs("/Instances/")
                 For Each catConf As Config In instConf.QuerySubConfs("/SOSCatalogs/")
                     If catConf.Query("maincat") = "1" Then
                         mmainCatalog = New Catalog(catConf.Name, Instance.GetCurrentSOSInstance)
@@ -513,8 +513,8 @@ Public Class Catalog
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function MainCatalogConfig() As Config
-        Dim mConf As Config = Singleton.GetInstance.Config
-        For Each instConf As Config In mConf.QuerySubConfs("/Instances/")
+        Dim mainConf As Config = Singleton.GetInstance.Config
+        For Each instConf As Config In mainConf.QuerySubConfs("/Instances/")
             For Each catConf As Config In instConf.QuerySubConfs("/SOSCatalogs/")
                 If catConf.Query("maincat") = "1" Then
                     Return catConf
@@ -1361,10 +1361,10 @@ Public Class Catalog
             End If
             Dim dr As SqlClient.SqlDataReader = ExecuteReader("Select password from [user] where user_type = 'A'")
             dr.Read()
-            Dim le As String = dr(0).ToString
+            Dim strAdminPassword As String = dr(0).ToString
             dr.Close()
             CloseConnection()
-            If le.Length < 13 Then
+            If strAdminPassword.Length < 13 Then
                 EncryptPasswords()
             Else
                 Throw New InformationalException("The passwords appear to already have been encrypted")

@@ -93,18 +93,18 @@ Public Class Config
     Private Sub StripComments()
         Dim strLine As String
         Dim strRet As String = ""
-        Dim char1 As String
+        Dim ch As String
 
         Using sr As New StringReader(mstrText)
             Do
                 strLine = sr.ReadLine
                 If strLine Is Nothing Then Exit Do
 
-                For Each char1 In strLine
-                    If char1 = "#" Then
+                For Each ch In strLine
+                    If ch = "#" Then
                         Exit For
                     Else
-                        strRet &= char1
+                        strRet &= ch
                     End If
                 Next
 
@@ -133,11 +133,11 @@ Public Class Config
     ''' <remarks></remarks>
     Public ReadOnly Property Errors() As String
         Get
-            Dim str1 As String = ""
+            Dim strErrors As String = ""
             Dim strLine As String = ""
             Dim intLineNum As Integer = 0
             Dim intIndentLast As Integer = -1, intIndent As Integer
-            Dim char1 As Char
+            Dim ch As Char
 
             '' Make sure all conf data is loaded from file
             If mstrText.Length = 0 Then Throw New InvalidOperationException("Can't validate before load")
@@ -153,11 +153,11 @@ Public Class Config
                     If strLine Is Nothing Then Exit Do
 
                     ' Any space before a line's first letter is reported; tabs are skipped over.
-                    For Each char1 In strLine
-                        If Char.IsLetter(char1) Then
+                    For Each ch In strLine
+                        If Char.IsLetter(ch) Then
                             Exit For
-                        ElseIf char1 = " "c Then
-                            str1 &= "Leading space(s) detected at line " & intLineNum + 1 & vbCrLf
+                        ElseIf ch = " "c Then
+                            strErrors &= "Leading space(s) detected at line " & intLineNum + 1 & vbCrLf
                             Exit For
                         End If
                     Next
@@ -168,7 +168,7 @@ Public Class Config
                     If intIndentLast <> -1 Then
                         intIndent = GetIndentLevel(strLine)
                         If intIndent - intIndentLast > 1 Then _
-                            str1 &= "Indentation seems incorrect at line " & intLineNum + 1 & vbCrLf
+                            strErrors &= "Indentation seems incorrect at line " & intLineNum + 1 & vbCrLf
                     End If
 
                     intIndentLast = intIndent
@@ -176,7 +176,7 @@ Public Class Config
                 Loop
             End Using
 
-            Return str1
+            Return strErrors
         End Get
     End Property
 
@@ -237,11 +237,11 @@ Public Class Config
         Dim aSubs As New ArrayList
         Dim cfg As Config
         Dim strLine As String = ""
-        Dim cfg1 As Config = QuerySubConf(strPath)
+        Dim cfgParent As Config = QuerySubConf(strPath)
 
         strPath = FixPath(strPath)
 
-        Using sr As New StringReader(cfg1.Text)
+        Using sr As New StringReader(cfgParent.Text)
             Do
                 strLine = sr.ReadLine
                 If strLine Is Nothing Then Exit Do
@@ -301,7 +301,7 @@ Public Class Config
 	''' <remarks></remarks>
 	Public Function Query(ByVal strPath As String) As String
 		' "a/b/key" reads key from the sub config "/a/b"; a single segment reads from this config.
-		Dim strPath1 As String = ""
+		Dim strParentPath As String = ""
 		Dim cfg As Config
 		Dim astrPath() As String, intIndex As Integer
 
@@ -310,9 +310,9 @@ Public Class Config
 
 		If astrPath.Length > 1 Then
 			For intIndex = 0 To astrPath.Length - 2
-				strPath1 &= "/" & astrPath(intIndex)
+				strParentPath &= "/" & astrPath(intIndex)
 			Next
-			cfg = QuerySubConf(strPath1)
+			cfg = QuerySubConf(strParentPath)
 			' A missing parent reads like a missing key.
 			If cfg Is Nothing Then Return ""
 		Else
@@ -357,17 +357,17 @@ Public Class Config
     ''' <remarks></remarks>
     Public Function QueryList(ByVal strPath As String) As ArrayList
         ' The path needs a parent segment before the list key.
-        Dim strPath1 As String = ""
+        Dim strParentPath As String = ""
         Dim astrPath() As String, intIndex As Integer
 
         strPath = FixPath(strPath)
         astrPath = strPath.Split("/"c)
 
         For intIndex = 0 To astrPath.Length - 2
-            strPath1 &= "/" & astrPath(intIndex)
+            strParentPath &= "/" & astrPath(intIndex)
         Next
 
-        Return QuerySubConf(strPath1).GetList(astrPath(UBound(astrPath)))
+        Return QuerySubConf(strParentPath).GetList(astrPath(UBound(astrPath)))
     End Function
 
     ''' <summary>
@@ -426,10 +426,10 @@ Public Class Config
     ''' </summary>
     Private Function GetIndentLevel(ByVal strLine As String) As Integer
         Dim intCount As Integer
-        Dim char1 As Char
+        Dim ch As Char
 
-        For Each char1 In strLine.ToCharArray
-            If char1 = vbTab Then
+        For Each ch In strLine.ToCharArray
+            If ch = vbTab Then
                 intCount += 1
             Else
                 Exit For

@@ -22,10 +22,10 @@ Public Class CopyJobs
             mdest = value
         End Set
     End Property
-    Public Overloads Shared Operator -(ByVal r As CopyJobs, ByVal l As CopyJob) As CopyJobs
+    Public Overloads Shared Operator -(ByVal lhs As CopyJobs, ByVal rhs As CopyJob) As CopyJobs
         Dim ret As New CopyJobs
-        For Each v As CopyJob In r
-            If v Is l Then Continue For
+        For Each v As CopyJob In lhs
+            If v Is rhs Then Continue For
             ret.Add(v)
         Next
         Return ret

@@ -69,19 +69,19 @@ Public MustInherit Class DBCommand
 	''' <remarks></remarks>
 	Public Function DoesOutputContain(ByVal searchFor As ICollection) As Boolean
 		' True on the first item found; an empty collection gives False.
-		Dim str1 As String
-		For Each str1 In searchFor
-			If DoesOutputContain(str1) Then Return True
+		Dim strItem As String
+		For Each strItem In searchFor
+			If DoesOutputContain(strItem) Then Return True
 		Next
 		Return False
 	End Function
 
 	Public Function DoesOutputContain(ByVal searchFor As String) As Boolean
-		Dim str1 As String
+		Dim strLine As String
 
-		For Each str1 In moutput
+		For Each strLine In moutput
 			' Case-sensitive substring match.
-			If str1.Contains(searchFor) Then Return True
+			If strLine.Contains(searchFor) Then Return True
 		Next
 		Return False
 	End Function
@@ -93,15 +93,15 @@ Public MustInherit Class DBCommand
 	End Property
 
 	Protected Overridable Function GetNewException() As DbCommandException
-		Dim str1 As String
+		Dim strMessage As String
 		Dim strLine As String
 
-		str1 = "Error running command " & Me.GetType.ToString & vbCrLf
+		strMessage = "Error running command " & Me.GetType.ToString & vbCrLf
 		For Each strLine In moutput
-			str1 &= strLine & vbCrLf
+			strMessage &= strLine & vbCrLf
 		Next
 
-		Return New DbCommandException(str1)
+		Return New DbCommandException(strMessage)
 	End Function
 
 	Public Overridable ReadOnly Property BrokenRules() As System.Collections.ArrayList Implements IBreakable.BrokenRules

@@ -303,11 +303,11 @@ Public MustInherit Class FileSystemObject
             End If
         Else
             If refresh Or mbytes = -1 Then
-                Dim u As Long = 0
+                Dim total As Long = 0
                 For Each sizable As ISizable In CType(Me, Folder).FileSystemObjects
-                    u += sizable.Length
+                    total += sizable.Length
                 Next
-                mbytes = u
+                mbytes = total
             End If
             Return mbytes
         End If

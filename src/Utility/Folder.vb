@@ -239,12 +239,12 @@ Namespace Utility
             Return New Folder(Path.Combine(Me.FullName, subPath))
         End Function
         Public Function NewSubFolder(ByVal ParamArray subfolders() As String) As Folder
-            Dim sfq As String = ""
+            Dim strPath As String = ""
             For Each sf As String In subfolders
-                If sfq.Length > 0 Then sfq &= "\"
-                sfq &= sf
+                If strPath.Length > 0 Then strPath &= "\"
+                strPath &= sf
             Next
-            Return Me.NewSubFolder(sfq)
+            Return Me.NewSubFolder(strPath)
         End Function
 
         Public Function NewFile(ByVal subPath As String) As File

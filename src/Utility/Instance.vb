@@ -38,10 +38,10 @@ Public Class Instance
             Dim conf As Config = Singleton.GetInstance.Config
             ' The app setting wins. Otherwise the first configured instance holding a catalog with
             ' maincat = 1 is used.
-            For Each conf1 As Config In conf.QuerySubConfs("/Instances/")
-                For Each conf2 As Config In conf1.QuerySubConfs("/SOSCatalogs/")
-                    If conf2.Query("maincat") = "1" Then
-                        strInstance = "(local)\" + conf1.Name
+            For Each instConf As Config In conf.QuerySubConfs("/Instances/")
+                For Each catConf As Config In instConf.QuerySubConfs("/SOSCatalogs/")
+                    If catConf.Query("maincat") = "1" Then
+                        strInstance = "(local)\" + instConf.Name
                         Exit For
                     End If
                 Next
@@ -102,14 +102,14 @@ Public Class Instance
                         strInstance.StartsWith("SOSSTUDENTSYNC") Or _
                         strInstance.StartsWith("SOSTEACHERSYNC") Then
 
-                        Dim _nsi As New Instance("(local)\" + strInstance)
+                        Dim inst As New Instance("(local)\" + strInstance)
 
-                        Dim sc As System.ServiceProcess.ServiceController = _nsi.ServiceController
+                        Dim sc As System.ServiceProcess.ServiceController = inst.ServiceController
                         ' An instance is listed only if its service exists and is not Stopped.
                         ' Paused and pending states still count.
                         If Not sc Is Nothing AndAlso _
-                           _nsi.ServiceController.Status <> System.ServiceProcess.ServiceControllerStatus.Stopped Then
-                            ari.Add(_nsi)
+                           inst.ServiceController.Status <> System.ServiceProcess.ServiceControllerStatus.Stopped Then
+                            ari.Add(inst)
                         End If
                     End If
                 Next
@@ -242,10 +242,10 @@ Public Class Instance
             If IsDefault Then
                 Return True
             End If
-            Dim c As Config = Singleton.GetInstance.Config
-            For Each c1 As Config In c.QuerySubConfs("/Instances/")
+            Dim mainConf As Config = Singleton.GetInstance.Config
+            For Each instConf As Config In mainConf.QuerySubConfs("/Instances/")
                 ' Instance names are matched against config entries case-insensitively.
-                If c1.Name.ToLower = Me.Name.ToLower Then
+                If instConf.Name.ToLower = Me.Name.ToLower Then
                     Return False
                 End If
             Next
@@ -338,8 +338,8 @@ Public Class Instance
     Public ReadOnly Property IsMain() As Boolean
         Get
             ' Requires mConf. For a default or unlisted instance it is Nothing, and this throws.
-            For Each conf1 As Config In mConf.QuerySubConfs("/SOSCatalogs/")
-                If conf1.Query("maincat") = "1" Then
+            For Each catConf As Config In mConf.QuerySubConfs("/SOSCatalogs/")
+                If catConf.Query("maincat") = "1" Then
                     Return True
                 End If
             Next
@@ -509,10 +509,10 @@ Public Class Instance
             Dim si As System.ServiceProcess.ServiceController()
             Dim strServiceName As String = Me.ServiceName.ToLower
             si = System.ServiceProcess.ServiceController.GetServices
-            For i2 As Integer = 0 To si.Length - 1
+            For i As Integer = 0 To si.Length - 1
                 ' Service names are matched case-insensitively.
-                If si(i2).ServiceName.ToLower = strServiceName Then
-                    Return si(i2)
+                If si(i).ServiceName.ToLower = strServiceName Then
+                    Return si(i)
                 End If
             Next
             ' Callers must handle Nothing. NTService and AvailableInstances check for it.
@@ -729,19 +729,19 @@ Public Class Instance
         Get
             ' Returns a size in bytes. Express 2005 gives 4 GB. Express 2008 gives 10 GB when the
             ' version is 10.50 or higher (e.g. 10.50.1600.1) and 4 GB for 10.0.x. Any other
-            ' Express year gives 0. Every non-Express edition gives 16 TB. KB8 holds the 4 GB
+            ' Express year gives 0. Every non-Express edition gives 16 TB. GB4 holds the 4 GB
             ' value.
-            Dim KB8 As Int64 = New ByteSize("4 GB").Bytes
+            Dim GB4 As Int64 = New ByteSize("4 GB").Bytes
             Dim GB10 As Int64 = New ByteSize("10 GB").Bytes
             Dim TB16 As Int64 = New ByteSize("16 TB").Bytes
             If Me.IsExpress Then
                 If Me.EditionYear = 2005 Then
-                    Return KB8
+                    Return GB4
                 ElseIf Me.EditionYear = 2008 Then
                     If Me.Version >= New System.Version("10.50") Then
                         Return GB10
                     End If
-                    Return KB8
+                    Return GB4
                 End If
                 ' This is reached only for Express 2000 or 2012. For an unmapped major version,
                 ' EditionYear throws before this point.
@@ -785,11 +785,11 @@ Public Class Instance
         Get
             ' A Static local in an instance property is kept per Instance object. The server is
             ' asked once, and the answer is reused for the object's lifetime.
-            Static _str As String = Nothing
-            If _str Is Nothing Then
-                _str = CType(Me.Master.ExecuteScaler("select serverproperty('edition')"), String)
+            Static strEdition As String = Nothing
+            If strEdition Is Nothing Then
+                strEdition = CType(Me.Master.ExecuteScaler("select serverproperty('edition')"), String)
             End If
-            Return _str
+            Return strEdition
         End Get
     End Property
 

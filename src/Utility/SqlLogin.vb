@@ -30,9 +30,9 @@ Namespace Utility
         ''' password policy.
         ''' </summary>
         Public Sub Create(pwd As String)
-            Dim l As String = "create login " & Name.QuoteName & " with password='" & Replace(pwd, "'", "''") & "', default_database=[" & _
+            Dim sql As String = "create login " & Name.QuoteName & " with password='" & Replace(pwd, "'", "''") & "', default_database=[" & _
             mdefaultCat.Name & "], default_language=[us_english], check_expiration=off, check_policy=on"
-            minst.Master.ExecuteNonQuery(l, True)
+            minst.Master.ExecuteNonQuery(sql, True)
         End Sub
 
         Private mname As String
@@ -47,9 +47,9 @@ Namespace Utility
 
         Public ReadOnly Property Exists As Boolean
             Get
-                Dim l As Integer = CInt(minst.Master.ExecuteScaler("select count(*) from syslogins where name = '" & Replace(Name, "'", "''") & "'"))
+                Dim count As Integer = CInt(minst.Master.ExecuteScaler("select count(*) from syslogins where name = '" & Replace(Name, "'", "''") & "'"))
                 ' Exists is true only for a count of exactly one.
-                Return l = 1
+                Return count = 1
             End Get
         End Property
     End Class

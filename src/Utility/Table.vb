@@ -50,7 +50,7 @@ Namespace Utility
         Public ReadOnly Property CREATE_TABLE As String
             Get
                 Dim returnVal As String = "create table " & Name.QuoteName & "(" & vbCrLf
-                Dim colStr As String
+                Dim pkName As String
                 ' A new filtered list that keeps the column order of Columns, which fixes the
                 ' order of the key columns.
                 Dim PrimaryKeys As Columns = Me.Columns.PrimaryKeys
@@ -61,8 +61,8 @@ Namespace Utility
                 ' For example, table Orders with keys Id and Line gives PK_Orders over Id asc,
                 ' Line asc.
                 If PrimaryKeys.Count > 0 Then
-                    colStr = ("PK_" & Name).QuoteName
-                    returnVal &= (vbTab & "constraint " & colStr & " primary key clustered(" & vbCrLf)
+                    pkName = ("PK_" & Name).QuoteName
+                    returnVal &= (vbTab & "constraint " & pkName & " primary key clustered(" & vbCrLf)
                     For i As Integer = 0 To PrimaryKeys.Count - 1
                         Dim c As Column = PrimaryKeys(i)
                         returnVal &= vbTab & vbTab & c.Name.QuoteName & " asc"

@@ -95,9 +95,9 @@ Public Class xp_cmdshell
 	''' <param name="cmd"></param>
 	''' <remarks>This is often performed against the master database</remarks>
     Public Shared Sub Exec(ByVal catalog As Catalog, ByVal cmd As String)
-        Dim cmd1 As New xp_cmdshell(cmd)
+        Dim shellCmd As New xp_cmdshell(cmd)
 
-		cmd1.Execute(catalog)
+		shellCmd.Execute(catalog)
     End Sub
 End Class
 End Namespace
