@@ -1258,7 +1258,7 @@ Public Class Catalog
         ExecuteNonQuery(strSQL, True)
     End Sub
 
-    Public ReadOnly Property Next_() As Catalog
+    Public ReadOnly Property [Next]() As Catalog
         Get
             Return GetSOSSibling(1)
         End Get

@@ -8,7 +8,7 @@ Namespace Utility
             mname = name
             mtype = type
             mnotNull = NotNull
-            ' A new column starts without a default. Only setting Default_ clears NoDefault.
+            ' A new column starts without a default. Only setting Default clears NoDefault.
             mnoDefault = True
             Table = tbl
 
@@ -19,14 +19,14 @@ Namespace Utility
             msize = size
         End Sub
 
-        Sub New(name As String, type As String, NotNull As Boolean, default_ As String, tbl As Table)
+        Sub New(name As String, type As String, NotNull As Boolean, defaultValue As String, tbl As Table)
             Me.New(name, type, NotNull, tbl)
-            Me.Default_ = default_
+            Me.Default = defaultValue
         End Sub
 
-        Sub New(name As String, type As String, NotNull As Boolean, size As Integer, default_ As String, tbl As Table)
+        Sub New(name As String, type As String, NotNull As Boolean, size As Integer, defaultValue As String, tbl As Table)
             Me.New(name, type, NotNull, size, tbl)
-            Me.Default_ = default_
+            Me.Default = defaultValue
         End Sub
 
         Private misPrimaryKey As Boolean
@@ -82,21 +82,21 @@ Namespace Utility
             End Set
         End Property
 
-        Private mdefault_ As String
+        Private mdefault As String
         ''' <summary>
         ''' Reading throws while NoDefault is True, so check NoDefault first. Setting it, even to
         ''' Nothing, marks a default as present.
         ''' </summary>
-        Public Property Default_ As String
+        Public Property [Default] As String
             Get
                 If (NoDefault) Then
                     Throw New Exception("No default has been set.")
                 Else
-                    Return mdefault_
+                    Return mdefault
                 End If
             End Get
             Set(value As String)
-                mdefault_ = value
+                mdefault = value
                 NoDefault = False
             End Set
         End Property
@@ -146,8 +146,8 @@ Namespace Utility
                 ' DF_Orders_Status. Table must be set here, otherwise this line throws
                 ' NullReferenceException.
                 defaultConstraint = ("DF_" & Me.Table.Name & "_" & Name).QuoteName
-                ' Default_ is inserted as raw SQL, so a string default must carry its own quotes.
-                returnVal &= " constraint " & defaultConstraint & " default " & Default_
+                ' Default is inserted as raw SQL, so a string default must carry its own quotes.
+                returnVal &= " constraint " & defaultConstraint & " default " & [Default]
             End If
             Return returnVal
         End Function

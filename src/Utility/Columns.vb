@@ -62,8 +62,8 @@ Namespace Utility
             Return Add(New Column(name, type, NotNull, Table))
         End Function
 
-        Public Overloads Function Add(name As String, type As String, NotNull As Boolean, default_ As String) As Column
-            Return Add(New Column(name, type, NotNull, default_, Table))
+        Public Overloads Function Add(name As String, type As String, NotNull As Boolean, defaultValue As String) As Column
+            Return Add(New Column(name, type, NotNull, defaultValue, Table))
         End Function
 
         Public Overloads Function Add(name As String, type As String, NotNull As Boolean, size As Integer) As Column
@@ -73,8 +73,8 @@ Namespace Utility
         ''' <summary>
         ''' Builds the column with both a size and a default, then adds it the same way as Add(col).
         ''' </summary>
-        Public Overloads Function Add(name As String, type As String, NotNull As Boolean, size As Integer, default_ As String) As Column
-            Dim returnVal As New Column(name, type, NotNull, size, default_, Table)
+        Public Overloads Function Add(name As String, type As String, NotNull As Boolean, size As Integer, defaultValue As String) As Column
+            Dim returnVal As New Column(name, type, NotNull, size, defaultValue, Table)
             List.Add(returnVal)
             Return returnVal
         End Function

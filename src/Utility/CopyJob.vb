@@ -166,7 +166,7 @@ Public Class CopyJobs
         End Set
     End Property
     Public Sub Run()
-        Clear_()
+        ResetBytesCopied()
         For Each j As CopyJob In Me
             RemoveHandler j.AfterCopy, AddressOf CopyJob_AfterCopy
             AddHandler j.AfterCopy, AddressOf CopyJob_AfterCopy
@@ -180,7 +180,7 @@ Public Class CopyJobs
             Return mcurrentlyRunningCopyJob
         End Get
     End Property
-    Private Sub Clear_()
+    Private Sub ResetBytesCopied()
         mbytesCopied = 0
     End Sub
     Private mbytesCopied As Long
