@@ -106,8 +106,7 @@ Public MustInherit Class DBCommand
 
 	Public Overridable ReadOnly Property BrokenRules() As System.Collections.ArrayList Implements IBreakable.BrokenRules
 		Get
-			Dim aRules As New ArrayList
-			Return aRules
+			Return New ArrayList
 		End Get
 	End Property
 

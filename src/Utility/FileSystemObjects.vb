@@ -115,12 +115,10 @@ Public Class FileSystemObjects
     End Function
 
     Overloads Function Add(ByVal file As System.IO.FileInfo) As FileSystemObject
-        Dim f As New File(file)
-        Return Me.Add(f)
+        Return Me.Add(New File(file))
     End Function
     Overloads Function Add(ByVal dir As System.IO.DirectoryInfo) As FileSystemObject
-        Dim d As New Folder(dir)
-        Return Me.Add(d)
+        Return Me.Add(New Folder(dir))
     End Function
     Overloads Function Add(ByVal dir As Folder) As FileSystemObject
         Return Me.Add(CType(dir, FileSystemObject))

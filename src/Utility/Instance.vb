@@ -576,8 +576,7 @@ Public Class Instance
                 ' The default instance has no name to build from, so it needs a live connection to
                 ' master. The service must already be running to resolve this.
                 If Me.IsDefault Then
-                    Dim catMaster As Catalog = Me.Master
-                    mstrServiceName = CType(catMaster.ExecuteScaler("select @@SERVICENAME"), String)
+                    mstrServiceName = CType(Me.Master.ExecuteScaler("select @@SERVICENAME"), String)
                 Else
                     ' For example, instance SOSSCHOOL gives service MSSQL$SOSSCHOOL.
                     mstrServiceName = "MSSQL$" + Me.Name
